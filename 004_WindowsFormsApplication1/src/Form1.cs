@@ -883,7 +883,7 @@ namespace WindowsFormsApplication1
                                     // A finished time is written once and then marked DISP_COMP,
                                     // so later ticks skip that row and the cell keeps its final
                                     // value even if the measurement side changes.
-                                    if (eStatus != e_MESURE_STATUS.MESURE_UNDEFINE && eDispflt == e_DISP_STATUS.UNDISP)
+                                    if (eStatus != e_MESURE_STATUS.UNMESURE && eDispflt == e_DISP_STATUS.UNDISP)
                                     {
                                         //計測完了
                                         string strTime = clsMeasurement.GetTime(iUnitLoop, ir);
@@ -896,7 +896,7 @@ namespace WindowsFormsApplication1
                                     // times a second. Both checks read the status fetched above,
                                     // so a row that finishes between them is handled on the next
                                     // tick.
-                                    if (eStatus == e_MESURE_STATUS.MESURE_UNDEFINE && eDispflt == e_DISP_STATUS.UNDISP)
+                                    if (eStatus == e_MESURE_STATUS.UNMESURE && eDispflt == e_DISP_STATUS.UNDISP)
                                     {
                                         //計測中
                                         string strTime = clsMeasurement.GetTime(iUnitLoop, ir);
