@@ -768,9 +768,8 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void dgvTextBox_KeyPress(object sender, KeyPressEventArgs e)
         {
-            // Every non-digit is rejected, including Backspace, so a number can be deleted only
-            // with the Delete key or by selecting and overwriting. Pasted text is not filtered.
-            if (!(('0' <= e.KeyChar && e.KeyChar <= '9')))
+            // Every non-digit but Backspace is rejected. Pasted text is not filtered.
+            if (!(('0' <= e.KeyChar && e.KeyChar <= '9') || e.KeyChar == '\b'))
             {
                 e.Handled = true;
             }

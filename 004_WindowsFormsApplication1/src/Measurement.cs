@@ -818,10 +818,9 @@ iRetVal = 0;
                             DateTime NowTime = System.DateTime.Now;
                             baseMeasureTime.pc_time = NowTime;
                             
-                            // This creates a new, separate Form1 instance just to call
-                            // debug_display; it is not the running window.
-                            Form1 frm1 = new Form1();
-                            frm1.debug_display(baseMeasureTime.unit_lSec.ToString(), baseMeasureTime.unit_lMSec.ToString());
+                            // The running window shows the unit clock, on its own thread.
+                            Form1 frm1 = Application.OpenForms.OfType<Form1>().First();
+                            frm1.BeginInvoke(new Func<string, string, int>(frm1.debug_display), baseMeasureTime.unit_lSec.ToString(), baseMeasureTime.unit_lMSec.ToString());
                         }
                     }
                 }    
@@ -935,8 +934,7 @@ iRetVal = 0;
                     }
                 }
 
-                // This prints default(DateTime), not the current time.
-                DateTime NowTime = default(DateTime);
+                DateTime NowTime = DateTime.Now;
                 string strStr = NowTime.ToLongTimeString();
                 Console.WriteLine(strStr);
             }

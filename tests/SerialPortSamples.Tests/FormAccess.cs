@@ -1,15 +1,14 @@
 using System.Reflection;
-using System.Windows.Forms;
 using WindowsFormsApplication1;
 
 namespace SerialPortSamples.Tests
 {
-    // Reaches Form1's designer fields and handlers, which are private as the designer made them.
+    // Reaches Form1's designer fields, which are private as the designer made them.
     static class FormAccess
     {
-        public static DataGridView Grid(Form1 form, string name)
+        public static T Get<T>(Form1 form, string name)
         {
-            return (DataGridView)typeof(Form1).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+            return (T)typeof(Form1).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
         }
     }
 }

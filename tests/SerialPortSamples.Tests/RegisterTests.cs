@@ -20,8 +20,8 @@ namespace SerialPortSamples.Tests
             File.WriteAllText(csv, "12,山田太郎,スイフト,A052\r\n7,佐藤花子,ロードスター\r\n", ShiftJis);
             using (var form = new Form1())
             {
-                DataGridView dgvDriver = FormAccess.Grid(form, "dgvDriver");
-                DataGridView dgvTime = FormAccess.Grid(form, "dgvTime");
+                DataGridView dgvDriver = FormAccess.Get<DataGridView>(form, "dgvDriver");
+                DataGridView dgvTime = FormAccess.Get<DataGridView>(form, "dgvTime");
                 var register = new Register();
 
                 register.DriverFile_Read(csv, dgvDriver);
