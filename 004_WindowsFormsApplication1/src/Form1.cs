@@ -606,6 +606,19 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuFileTimeSave_Click(object sender, System.EventArgs e)
         {
+            SaveFileDialog fd = new SaveFileDialog();
+            fd.Filter = "CSVファイル(*.csv)|*.csv|すべてのファイル(*.*)|*.*";
+            fd.FilterIndex = 1;
+            fd.Title = "保存先のファイルを選択してください";
+            fd.RestoreDirectory = true;
+            fd.OverwritePrompt = true;
+            fd.CheckPathExists = true;
+            //	ダイアログを表示
+            if (fd.ShowDialog() == DialogResult.OK)
+            {
+                Register clsRegister = new Register();
+                clsRegister.DriverFile_Save(fd.FileName, dgvTime);
+            }
         }
         #endregion ファイル-計測データ保存(ファイル保存)
 
@@ -625,6 +638,10 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuDataclearALL_Click(object sender, System.EventArgs e)
         {
+            Measurement clsMeasurement = new Measurement();
+            clsMeasurement.MeasurementClear();
+            dgvTime.Rows.Clear();
+            dgvDriver.Rows.Clear();
         }
         #endregion データクリア-全データクリア
 
@@ -634,6 +651,13 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuDataclearPC_Click(object sender, System.EventArgs e)
         {
+            Measurement clsMeasurement = new Measurement();
+            clsMeasurement.MeasurementClear();
+            // The entrant rows stay; only the times shown go.
+            foreach (DataGridViewRow row in dgvTime.Rows)
+            {
+                row.Cells["ColumnTime_Time"].Value = null;
+            }
         }
         #endregion データクリア-パソコン内データクリア
 
@@ -643,6 +667,34 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuComSetting_Click(object sender, System.EventArgs e)
         {
+            using (Form dlg = new Form())
+            {
+                ComboBox cmbPort = new ComboBox();
+                cmbPort.Items.AddRange(SerialPort.GetPortNames());
+                cmbPort.Text = Properties.Settings.Default.PortName;
+                cmbPort.SetBounds(15, 15, 170, 20);
+                Button btnOK = new Button();
+                btnOK.Text = "OK";
+                btnOK.DialogResult = DialogResult.OK;
+                btnOK.SetBounds(15, 50, 80, 25);
+                Button btnCancel = new Button();
+                btnCancel.Text = "キャンセル";
+                btnCancel.DialogResult = DialogResult.Cancel;
+                btnCancel.SetBounds(105, 50, 80, 25);
+                dlg.Text = "通信設定";
+                dlg.FormBorderStyle = FormBorderStyle.FixedDialog;
+                dlg.StartPosition = FormStartPosition.CenterParent;
+                dlg.ClientSize = new Size(200, 90);
+                dlg.AcceptButton = btnOK;
+                dlg.CancelButton = btnCancel;
+                dlg.Controls.AddRange(new Control[] { cmbPort, btnOK, btnCancel });
+                // The port chosen is opened from the next 通信開始 on.
+                if (dlg.ShowDialog(this) == DialogResult.OK)
+                {
+                    Properties.Settings.Default.PortName = cmbPort.Text;
+                    Properties.Settings.Default.Save();
+                }
+            }
         }
         #endregion 通信-設定
 
@@ -652,6 +704,7 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuHelpVersion_Click(object sender, System.EventArgs e)
         {
+            MessageBox.Show(Application.ProductName + "\nVersion " + Application.ProductVersion, mnuHelpVersion.Text);
         }
         #endregion ヘルプ-バージョン
 		#endregion メニュー処理

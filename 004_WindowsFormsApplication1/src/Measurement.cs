@@ -171,6 +171,7 @@ namespace WindowsFormsApplication1
             int iRetVal = 0;
             try
             {
+                iRetVal = MeasurementInit();
             }
             catch
             {}
@@ -566,7 +567,7 @@ iRetVal = 0;
         {
             try
             {
-                // If a port is already open it is closed first, so that reopening COM2 does not
+                // If a port is already open it is closed first, so that reopening the port does not
                 // fail as already in use.
                 if (port != null)
                 {
@@ -579,7 +580,7 @@ iRetVal = 0;
 
                 //シリアルポートの確立
                 port = new SerialPort(
-                       "COM2", 
+                       Properties.Settings.Default.PortName, 
                        9600, 
                        Parity.None, 
                        8, 

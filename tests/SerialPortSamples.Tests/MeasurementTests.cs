@@ -72,20 +72,27 @@ namespace SerialPortSamples.Tests
             return new[] { (byte)value, (byte)(value >> 8) };
         }
 
-        // 通信開始 on a shown Form1 holding one entrant, run in the folder that holds COM2.
-        static string MeasureOneEntrant(Func<bool> until, params int[][] passes)
+        // A shown Form1 holding one entrant, copied into the 計測時間 grid as 選手データを開く does.
+        internal static Form1 FormWithOneEntrant()
+        {
+            var form = new Form1();
+            DataGridView dgvDriver = FormAccess.Get<DataGridView>(form, "dgvDriver");
+            dgvDriver.Rows.Add("12", "山田太郎", "スイフト");
+            new Register().DriverDataCopy(FormAccess.Get<DataGridView>(form, "dgvTime"), dgvDriver);
+            form.Show();
+            return form;
+        }
+
+        // 通信開始 on a Form1 holding one entrant, run in the folder that holds COM2.
+        internal static string MeasureOneEntrant(Func<bool> until, params int[][] passes)
         {
             goalPolls = 0;
             using (var pair = new SerialPair("COM2"))
-            using (var form = new Form1())
+            using (Form1 form = FormWithOneEntrant())
             {
                 Environment.CurrentDirectory = pair.Folder;
                 PlayUnits(pair, passes);
-                DataGridView dgvDriver = FormAccess.Get<DataGridView>(form, "dgvDriver");
                 DataGridView dgvTime = FormAccess.Get<DataGridView>(form, "dgvTime");
-                dgvDriver.Rows.Add("12", "山田太郎", "スイフト");
-                new Register().DriverDataCopy(dgvTime, dgvDriver);
-                form.Show();
                 FormAccess.Get<Button>(form, "btnComStart").PerformClick();
                 try
                 {
