@@ -583,28 +583,13 @@ namespace WindowsFormsApplication1
         /// </summary>
         private void mnuFileDriverSave_Click(object sender, System.EventArgs e)
         {
-            SaveFileDialog fd = new SaveFileDialog();
-            fd.Filter = "CSVファイル(*.csv)|*.csv|すべてのファイル(*.*)|*.*";
-            fd.FilterIndex = 1;
-            fd.Title = "保存先のファイルを選択してください";
-            fd.RestoreDirectory = true;
-            fd.OverwritePrompt = true;
-            fd.CheckPathExists = true;
-            //	ダイアログを表示
-            if (fd.ShowDialog() == DialogResult.OK)
-            {
-                Register clsRegister = new Register();
-                // Overwrite of an existing file has already been confirmed by the dialog.
-                clsRegister.DriverFile_Save(fd.FileName, dgvDriver);
-            }
+            GridFile_Save(dgvDriver);
         }
-        #endregion ファイル-選手データ保存(ファイル保存)
 
-        #region ファイル-計測データ保存(ファイル保存)
         /// <summary>
-        /// ファイルー計測データ保存
+        /// 保存先のファイルを選んでグリッドを保存
         /// </summary>
-        private void mnuFileTimeSave_Click(object sender, System.EventArgs e)
+        private void GridFile_Save(DataGridView dgv)
         {
             SaveFileDialog fd = new SaveFileDialog();
             fd.Filter = "CSVファイル(*.csv)|*.csv|すべてのファイル(*.*)|*.*";
@@ -617,8 +602,19 @@ namespace WindowsFormsApplication1
             if (fd.ShowDialog() == DialogResult.OK)
             {
                 Register clsRegister = new Register();
-                clsRegister.DriverFile_Save(fd.FileName, dgvTime);
+                // Overwrite of an existing file has already been confirmed by the dialog.
+                clsRegister.DriverFile_Save(fd.FileName, dgv);
             }
+        }
+        #endregion ファイル-選手データ保存(ファイル保存)
+
+        #region ファイル-計測データ保存(ファイル保存)
+        /// <summary>
+        /// ファイルー計測データ保存
+        /// </summary>
+        private void mnuFileTimeSave_Click(object sender, System.EventArgs e)
+        {
+            GridFile_Save(dgvTime);
         }
         #endregion ファイル-計測データ保存(ファイル保存)
 
