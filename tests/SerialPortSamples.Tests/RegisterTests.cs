@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using WindowsFormsApplication1;
@@ -51,12 +52,7 @@ namespace SerialPortSamples.Tests
 
         static string Row(DataGridView dgv, int row)
         {
-            var values = new string[dgv.Columns.Count];
-            for (int i = 0; i < values.Length; i++)
-            {
-                values[i] = Convert.ToString(dgv[i, row].Value);
-            }
-            return string.Join(",", values);
+            return Cells(dgv, row, dgv.Columns.Cast<DataGridViewColumn>().Select(c => c.Name).ToArray());
         }
     }
 }
