@@ -722,17 +722,20 @@ iRetVal = 0;
                                     }
                                 }
 
-                                // Pass_Num is 0 when a unit reports 0 or 0xFFFF, and then index
-                                // Pass_Num - 1 is -1. That throws, and the surrounding catch
-                                // swallows it, so nothing is marked ready. A GOAL count above the
-                                // START count also indexes past the lists and ends the same way.
+                                // Every pass below the count that is still UNMESURE is marked
+                                // ready; none when a unit reports 0 or 0xFFFF. A GOAL count above
+                                // the START count indexes past the lists after the passes they
+                                // hold, and the surrounding catch swallows that.
                                 if (measu[i].Pass_Num >= 0)
                                 {
 
                                     //開始通過数以下のデータは計測可能にする
-                                    if (measu[i].Mesure_Status[measu[i].Pass_Num - 1] == e_MESURE_STATUS.UNMESURE)
+                                    for (int n = 0; n < measu[i].Pass_Num; n++)
                                     {
-                                        measu[i].Mesure_Status[measu[i].Pass_Num - 1] = e_MESURE_STATUS.READY_MESURE;
+                                        if (measu[i].Mesure_Status[n] == e_MESURE_STATUS.UNMESURE)
+                                        {
+                                            measu[i].Mesure_Status[n] = e_MESURE_STATUS.READY_MESURE;
+                                        }
                                     }
                                 }
                                 break;

@@ -107,10 +107,11 @@ namespace SerialPortSamples.Tests
             }
         }
 
+        // Each unit holds two passes at the first poll, so the entrant's are not the latest.
         [Fact]
         public void FinishedTimeIsGoalClockLessStartClock()
         {
-            Assert.Equal("0:00:03.500", MeasureOneEntrant(() => false, new[] { 100250 }, new[] { 103750 }));
+            Assert.Equal("0:00:03.500", MeasureOneEntrant(() => false, new[] { 100250, 101000 }, new[] { 103750, 103900 }));
         }
 
         [Fact]
