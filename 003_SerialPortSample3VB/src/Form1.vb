@@ -81,8 +81,9 @@ Public Class Form1
         End If
 
         ' Decodes every complete frame already buffered; each pass shifts the leftover bytes to
-        ' the front, so the next header is always at index 0.
-        Do While True
+        ' the front, so the next header is always at index 0, and stops while no whole header is
+        ' buffered.
+        Do While readBufferLength >= 2
             'データ長を取得
             Dim len As Short = BitConverter.ToInt16(readBuffer, 0)
 
