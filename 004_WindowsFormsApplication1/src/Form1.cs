@@ -919,25 +919,25 @@ namespace WindowsFormsApplication1
                         {
                             if (dgvTime.Columns[ic].Name == "ColumnTime_Time")
                             {
-                                // Row index ir is passed straight to the measurement side as the
-                                // entrant index, so dgvTime row order must match the order the
-                                // measurement side uses; sorting or reordering the grid would put
-                                // times on the wrong entrants.
+                                // The measurement side counts entrants in their No. order, which
+                                // the row index loses once a column header click sorts the grid,
+                                // so each row's entrant index is taken from its No. cell.
                                 for (int ir = 0; ir < iRows; ir++)
                                 {
+                                    int iEntrant = Convert.ToInt32(dgvTime["ColumnTime_No", ir].Value) - 1;
                                     //計測状態取得
-                                    e_MESURE_STATUS eStatus = clsMeasurement.GetMesureStatus(iUnitLoop, ir);
-                                    e_DISP_STATUS eDispflt = clsMeasurement.GetDispStatus(iUnitLoop, ir);
+                                    e_MESURE_STATUS eStatus = clsMeasurement.GetMesureStatus(iUnitLoop, iEntrant);
+                                    e_DISP_STATUS eDispflt = clsMeasurement.GetDispStatus(iUnitLoop, iEntrant);
                                     // A finished time is written once and then marked DISP_COMP,
                                     // so later ticks skip that row and the cell keeps its final
                                     // value even if the measurement side changes.
                                     if (eStatus != e_MESURE_STATUS.UNMESURE && eDispflt == e_DISP_STATUS.UNDISP)
                                     {
                                         //計測完了
-                                        string strTime = clsMeasurement.GetTime(iUnitLoop, ir);
+                                        string strTime = clsMeasurement.GetTime(iUnitLoop, iEntrant);
                                         dgvTime[ic, ir].Value = strTime;
                                         //表示済みフラグ設定
-                                        iRet = clsMeasurement.SetDispStatus(iUnitLoop, ir, e_DISP_STATUS.DISP_COMP);
+                                        iRet = clsMeasurement.SetDispStatus(iUnitLoop, iEntrant, e_DISP_STATUS.DISP_COMP);
                                     }
                                     // While a row is still being measured its cell is rewritten on
                                     // every tick, so the running time shown advances about ten
@@ -947,7 +947,7 @@ namespace WindowsFormsApplication1
                                     if (eStatus == e_MESURE_STATUS.UNMESURE && eDispflt == e_DISP_STATUS.UNDISP)
                                     {
                                         //計測中
-                                        string strTime = clsMeasurement.GetTime(iUnitLoop, ir);
+                                        string strTime = clsMeasurement.GetTime(iUnitLoop, iEntrant);
                                         dgvTime[ic, ir].Value = strTime;
                                     }
                                 }

@@ -344,6 +344,10 @@ iRetVal = 0;
                 {
                     if ((measu[i].Unit_No == paraUnitNo) && (measu[i].Mesure_Status.Count > iMeasureArrayPassNo) && (iMeasureArrayPassNo >= 0))
                     {
+                        if (measu[i].Mesure_Status[iMeasureArrayPassNo] == e_MESURE_STATUS.RETIRE)
+                        {
+                            eMesureStatusGoal = e_MESURE_STATUS.RETIRE;
+                        }
                         if (measu[i].Mesure_Status[iMeasureArrayPassNo] == e_MESURE_STATUS.MESURE_COMP)
                         {
                             eMesureStatusGoal = e_MESURE_STATUS.MESURE_COMP;
@@ -644,7 +648,8 @@ iRetVal = 0;
         /// <summary>
         /// A reply is accepted only when the number of bytes read equals its own first byte, which
         /// holds the frame length. A short or merged read is left unanalysed, and the timeout then
-        /// clears the pending state. Reads are capped at 32 bytes.
+        /// clears the pending state. Reads are capped at 32 bytes. The reply is analysed on the
+        /// window's thread, where the timers and the display read the same tables.
         /// </summary>
         private static void SerialPort_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
@@ -658,9 +663,12 @@ iRetVal = 0;
 
                 if (intDataNum == recvData[0])        //確かに受信したらタイマ停止
                 {
-                    tmrRecvTimeout.Stop();
-                    iRetVal = Recv_Command_Analysis(recvData, intDataNum);
-                    __CommWait = false;
+                    Application.OpenForms.OfType<Form1>().First().BeginInvoke(new Action(() =>
+                    {
+                        tmrRecvTimeout.Stop();
+                        iRetVal = Recv_Command_Analysis(recvData, intDataNum);
+                        __CommWait = false;
+                    }));
                 }
 
                 string strTmp = Encoding.GetEncoding("Shift_JIS").GetString(recvData, 0, intDataNum);
@@ -935,6 +943,12 @@ iRetVal = 0;
                     else
                     {
                         __CommWait = true;
+                        // A send that failed gets no reply; the timeout clears the wait as for a
+                        // lost one, and polling starts over.
+                        if (iRetVal != 0)
+                        {
+                            tmrRecvTimeout.Start();
+                        }
                     }
                 }
 

@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
@@ -86,9 +87,17 @@ namespace SerialPortSamples.Tests
         // 通信開始 on a Form1 holding one entrant, run in the folder that holds COM2.
         internal static string MeasureOneEntrant(Func<bool> until, params int[][] passes)
         {
+            using (Form1 form = FormWithOneEntrant())
+            {
+                return Measure(form, until, passes);
+            }
+        }
+
+        // The first row's time once it reads 0:00:03.500 or until holds.
+        static string Measure(Form1 form, Func<bool> until, params int[][] passes)
+        {
             goalPolls = 0;
             using (var pair = new SerialPair("COM2"))
-            using (Form1 form = FormWithOneEntrant())
             {
                 Environment.CurrentDirectory = pair.Folder;
                 PlayUnits(pair, passes);
@@ -112,6 +121,23 @@ namespace SerialPortSamples.Tests
         public void FinishedTimeIsGoalClockLessStartClock()
         {
             Assert.Equal("0:00:03.500", MeasureOneEntrant(() => false, new[] { 100250, 101000 }, new[] { 103750, 103900 }));
+        }
+
+        // A click on the ゼッケン番号 header sorts the grid; each time stays on its own entrant.
+        [Fact]
+        public void SortedGridShowsEachTimeOnItsOwnEntrant()
+        {
+            using (Form1 form = FormWithOneEntrant())
+            {
+                DataGridView dgvDriver = FormAccess.Get<DataGridView>(form, "dgvDriver");
+                DataGridView dgvTime = FormAccess.Get<DataGridView>(form, "dgvTime");
+                dgvDriver.Rows.Add("34", "鈴木一郎", "ジムニー");
+                new Register().DriverDataCopy(dgvTime, dgvDriver);
+                dgvTime.Sort(dgvTime.Columns["ColumnTime_CarNo"], ListSortDirection.Descending);
+
+                Assert.Equal("0:00:02.900", Measure(form, () => Convert.ToString(dgvTime["ColumnTime_Time", 0].Value) == "0:00:02.900", new[] { 100250, 101000 }, new[] { 103750, 103900 }));
+                Assert.Equal("0:00:03.500", dgvTime["ColumnTime_Time", 1].Value);
+            }
         }
 
         [Fact]
