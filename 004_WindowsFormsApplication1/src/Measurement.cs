@@ -56,7 +56,8 @@ namespace WindowsFormsApplication1
         {
             public int unit_lMSec;
             public int unit_lSec;
-            public DateTime pc_time;        }
+            public DateTime pc_time;
+        }
 
         struct STR_MEASURE
         {
@@ -64,8 +65,7 @@ namespace WindowsFormsApplication1
             public e_UNIT_TYPE Unit_Type;
             public int Pass_Num;
             public e_RECV_STATUS Recv_Status;
-            public System.Collections.Generic.List<e_DISP_STATUS> Disp_Status
-;
+            public System.Collections.Generic.List<e_DISP_STATUS> Disp_Status;
             public System.Collections.Generic.List<e_MESURE_STATUS> Mesure_Status;
             public System.Collections.Generic.List<int> lMSec;
             public System.Collections.Generic.List<int> lSec;
@@ -269,8 +269,7 @@ namespace WindowsFormsApplication1
 
         public int SetDispStatus(int paraUnitNo, int paraPassNo, e_DISP_STATUS paraSetValue)
         {
-            int
-iRetVal = 0;
+            int iRetVal = 0;
 
             try
             {
@@ -685,8 +684,6 @@ iRetVal = 0;
             int iRetVal = 0;
             try
             {
-                int MAXSIZE = paraByte.Length;
-
                 //==============================================
                 //  RLコマンド受信処理
                 //==============================================
@@ -701,7 +698,7 @@ iRetVal = 0;
                         {
                             if (measu[i].Unit_No == paraByte[3])
                             {
-                                measu[i].Pass_Num = (int)paraByte[5];
+                                measu[i].Pass_Num = paraByte[5];
                                 // The pass count is a little-endian 16-bit value in bytes 4 and 5.
                                 // For example, 0x03 then 0x01 gives 0x0103 = 259.
                                 measu[i].Pass_Num = (measu[i].Pass_Num << 8) | paraByte[4];
@@ -771,7 +768,7 @@ iRetVal = 0;
                                     break;
                                 }
                                 Int32 iBuf;
-                                iBuf = (Int32)paraByte[5];
+                                iBuf = paraByte[5];
                                 iBuf = iBuf << 8 | paraByte[4];
                                 // The pass number in the reply is a count that skips RETIRE
                                 // entries. GetMeasureArrayIndex maps it back to a list index, the
@@ -790,10 +787,10 @@ iRetVal = 0;
                                         // Seconds come from bytes 8 and 9 and milliseconds from
                                         // bytes 6 and 7. For example, bytes 6..9 = E8 03 2C 01
                                         // give 1000 ms and 300 s.
-                                        iBuf = (Int32)paraByte[9];
+                                        iBuf = paraByte[9];
                                         iBuf = iBuf << 8 | paraByte[8];
                                         measu[i].lSec[iMeasureArrayPassNo] = iBuf;
-                                        iBuf = (Int32)paraByte[7];
+                                        iBuf = paraByte[7];
                                         iBuf = iBuf << 8 | paraByte[6];
                                         measu[i].lMSec[iMeasureArrayPassNo] = iBuf;
 
@@ -820,10 +817,10 @@ iRetVal = 0;
                             __baseMeasureTimeFlag = e_BASETIME_RECV_STATUS.COMP;
 
                             Int32 iBuf;
-                            iBuf = (Int32)paraByte[6];
+                            iBuf = paraByte[6];
                             iBuf = iBuf << 8 | paraByte[5];
                             baseMeasureTime.unit_lSec = iBuf;
-                            iBuf = (Int32)paraByte[4];
+                            iBuf = paraByte[4];
                             iBuf = iBuf << 8 | paraByte[3];
                             baseMeasureTime.unit_lMSec = iBuf;
 
@@ -1003,10 +1000,9 @@ iRetVal = 0;
                         if (port.BytesToRead > 0)
                         {
                             byte[] recvData;
-                            int bytes;
 
                             recvData = new byte[port.BytesToRead];
-                            bytes = port.Read(recvData, 0, port.BytesToRead);
+                            port.Read(recvData, 0, port.BytesToRead);
 
                         }
 
@@ -1054,10 +1050,9 @@ iRetVal = 0;
                         if (port.BytesToRead > 0)
                         {
                             byte[] recvData;
-                            int bytes;
 
                             recvData = new byte[port.BytesToRead];
-                            bytes = port.Read(recvData, 0, port.BytesToRead);
+                            port.Read(recvData, 0, port.BytesToRead);
 
                         }
 
@@ -1104,10 +1099,9 @@ iRetVal = 0;
                         if (port.BytesToRead > 0)
                         {
                             byte[] recvData;
-                            int bytes;
 
                             recvData = new byte[port.BytesToRead];
-                            bytes = port.Read(recvData, 0, port.BytesToRead);
+                            port.Read(recvData, 0, port.BytesToRead);
 
                         }
 
