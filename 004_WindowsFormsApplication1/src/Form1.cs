@@ -902,7 +902,6 @@ namespace WindowsFormsApplication1
                 {
                     //ID型を取り出す
                     e_UNIT_TYPE eID_Type = clsMeasurement.GetUnitType(iUnitLoop);
-                    int ss = clsMeasurement.GetPassNumber(iUnitLoop);
 
                     if (eID_Type == e_UNIT_TYPE.START)
                     {
