@@ -50,16 +50,16 @@ namespace SerialPortSample2_CS
             SerialPort serialPort = (SerialPort)sender;
 
             // 受信データのバッファー
-            byte[] writebuf = new byte[1024];
+            byte[] recvbuf = new byte[1024];
             
             // シリアルポートから1024バイトのデータを受信
-            int recvbyte = serialPort.Read(writebuf, 0, 1024);
+            int recvbyte = serialPort.Read(recvbuf, 0, 1024);
 
             // 書き込んだバッファを文字列に変換
             // C#では内部で文字列はUTF-16で処理されているため
             // Shift_JISで文字を解釈してUni-Codeにデコード
             string text
-                = System.Text.Encoding.GetEncoding("Shift_JIS").GetString(writebuf,
+                = System.Text.Encoding.GetEncoding("Shift_JIS").GetString(recvbuf,
                                                                           0, 
                                                                           recvbyte);
             // コンソールに出力する
