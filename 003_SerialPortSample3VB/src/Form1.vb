@@ -121,7 +121,7 @@ Public Class Form1
     End Sub
 
     Private Sub AppendMessage(ByVal mes As String)
-        'message. 表示
+        '表示
         txtChat.AppendText("相手: " & mes & ControlChars.Cr & ControlChars.Lf)
     End Sub
 
